@@ -1,0 +1,34 @@
+Public Class Form1
+    ''' <summary>
+    ''' Set by the Cancel button; LoadMir3Map checks it at each column.
+    ''' </summary>
+    Public LoadCanceled As Boolean
+    ''' <summary>
+    ''' The image that WilLoader.LoadWilType2 decodes.
+    ''' </summary>
+    Public MainTile As Bitmap
+
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        InitMapHeader()
+        ' One index per FileID, 0 to 73, read up front from the .wix files under Data\. The viewer
+        ' reads Lib_Info.Length of any library before it loads, so one without a .wix gets an
+        ' empty index.
+        ReDim WilHeader(73)
+        ReDim WilH(73)
+        For FileID As Integer = 0 To 73
+            GetDataForWil(FileID, 0)
+            If WilHeader(FileID).Lib_Info Is Nothing Then WilHeader(FileID).Lib_Info = New WilLoader.TWil_Img_Header() {}
+        Next
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
+        LoadCanceled = False
+        LoadMir3Map(OpenFileDialog1.FileName)
+        If MAPFILEHEADER.MapLoaded Then Viewer.Show()
+    End Sub
+
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        LoadCanceled = True
+    End Sub
+End Class
