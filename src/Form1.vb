@@ -31,4 +31,9 @@ Public Class Form1
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         LoadCanceled = True
     End Sub
+
+    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        ' Ends the viewer's loader threads, so the process ends with the main window.
+        StopThread = True
+    End Sub
 End Class

@@ -768,6 +768,8 @@ Public Class Viewer
         ' MapView runs on the UI thread whenever the application goes idle. It is the only place
         ' that calls DrawNow.
         AddHandler Application.Idle, AddressOf MapView
+        ' The loaders fill WilHeader's images for the view until StopThread is set.
+        MapWilLoader.Start() : MapWilLoader2.Start()
         Me.Show()
     End Sub
 
