@@ -32,6 +32,19 @@ Public Class Form1
         LoadCanceled = True
     End Sub
 
+    Private Sub NumericUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NumericUpDown1.ValueChanged, NumericUpDown2.ValueChanged
+        ' Reads the chosen library's index from the .wix beside its .wil, then decodes the chosen
+        ' image into MainTile. A library that isn't there, or an index past its end, shows nothing.
+        Dim WilFile As String = GetDataString(NumericUpDown1.Value, 0)
+        Dim WixFile As String = Mid$(WilFile, 1, Len(WilFile) - 3) & "wix"
+        MainTile = Nothing
+        If IO.File.Exists(WixFile) Then
+            LoadWixViewer(WixFile, NumericUpDown1.Value)
+            LoadWilType2(WilFile, NumericUpDown1.Value, NumericUpDown2.Value)
+        End If
+        PictureBox1.Image = MainTile
+    End Sub
+
     Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         ' Ends the viewer's loader threads, so the process ends with the main window.
         StopThread = True

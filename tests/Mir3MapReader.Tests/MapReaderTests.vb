@@ -104,4 +104,25 @@ Public Class MapReaderTests
         Assert.Equal({True, False}, WilHeader(0).Lib_Info.Select(Function(I) I.HaveImage))
         Assert.Empty(WilHeader(1).Lib_Info)
     End Sub
+
+    <Fact>
+    Sub ChoosingALibraryAndIndexShowsThatImage()
+        WriteLibrary(Path.Combine(DataFolder(), "object1c.wil"), WilImage(1, 1, {New Integer() {193, 1, 0}}), WilImage(3, 2, {
+            New Integer() {193, 3, &HF800, &H7E0, &H1F},
+            New Integer() {192, 2, 193, 1, &HFFFF}}))
+        Dim Shown As Form1 = ShowForm1()
+
+        Shown.NumericUpDown1.Value = 12
+        Shown.NumericUpDown2.Value = 1
+
+        Dim Img As Bitmap = Shown.MainTile
+        Assert.Same(Img, Shown.PictureBox1.Image)
+        Assert.Equal(New Size(3, 2), Img.Size)
+        Assert.Equal({Color.FromArgb(248, 0, 0), Color.FromArgb(7, 252, 0), Color.FromArgb(0, 3, 248), Color.FromArgb(0, 0, 0), Color.FromArgb(0, 0, 0), Color.FromArgb(255, 255, 248)},
+                     {Img.GetPixel(0, 0), Img.GetPixel(1, 0), Img.GetPixel(2, 0), Img.GetPixel(0, 1), Img.GetPixel(1, 1), Img.GetPixel(2, 1)})
+
+        Shown.NumericUpDown2.Value = 2
+        Assert.Null(Shown.MainTile)
+        Assert.Null(Shown.PictureBox1.Image)
+    End Sub
 End Class
