@@ -16,7 +16,8 @@ Public Class Form1
         ReDim WilHeader(73)
         ReDim WilH(73)
         For FileID As Integer = 0 To 73
-            GetDataForWil(FileID, 0)
+            Dim WixFile As String = WixFileOf(FileID)
+            If IO.File.Exists(WixFile) Then LoadWixType2(WixFile, FileID)
             If WilHeader(FileID).Lib_Info Is Nothing Then WilHeader(FileID).Lib_Info = New WilLoader.TWil_Img_Header() {}
         Next
     End Sub
@@ -36,7 +37,7 @@ Public Class Form1
         ' Reads the chosen library's index from the .wix beside its .wil, then decodes the chosen
         ' image into MainTile. A library that isn't there, or an index past its end, shows nothing.
         Dim WilFile As String = GetDataString(NumericUpDown1.Value, 0)
-        Dim WixFile As String = Mid$(WilFile, 1, Len(WilFile) - 3) & "wix"
+        Dim WixFile As String = WixFileOf(NumericUpDown1.Value)
         MainTile = Nothing
         If IO.File.Exists(WixFile) Then
             LoadWixViewer(WixFile, NumericUpDown1.Value)
@@ -44,6 +45,14 @@ Public Class Form1
         End If
         PictureBox1.Image = MainTile
     End Sub
+
+    ''' <summary>
+    ''' The .wix index beside the library's .wil: the last three characters are swapped.
+    ''' </summary>
+    Private Function WixFileOf(ByVal FileID As Integer) As String
+        Dim WilFile As String = GetDataString(FileID, 0)
+        Return Mid$(WilFile, 1, Len(WilFile) - 3) & "wix"
+    End Function
 
     Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         ' Ends the viewer's loader threads, so the process ends with the main window.

@@ -102,6 +102,7 @@ Public Class MapReaderTests
         Assert.Equal({74, 74}, {WilHeader.Length, WilH.Length})
         Assert.Equal(2, WilHeader(0).Lib_Info.Length)
         Assert.Equal({True, False}, WilHeader(0).Lib_Info.Select(Function(I) I.HaveImage))
+        Assert.Null(WilHeader(0).Lib_Info(0).Image)
         Assert.Empty(WilHeader(1).Lib_Info)
     End Sub
 
