@@ -16,7 +16,7 @@ Public Class Form1
         ReDim WilHeader(73)
         ReDim WilH(73)
         For FileID As Integer = 0 To 73
-            Dim WixFile As String = WixFileOf(FileID)
+            Dim WixFile As String = WixFileOf(GetDataString(FileID, 0))
             If IO.File.Exists(WixFile) Then LoadWixType2(WixFile, FileID)
             If WilHeader(FileID).Lib_Info Is Nothing Then WilHeader(FileID).Lib_Info = New WilLoader.TWil_Img_Header() {}
         Next
@@ -37,7 +37,7 @@ Public Class Form1
         ' Reads the chosen library's index from the .wix beside its .wil, then decodes the chosen
         ' image into MainTile. A library that isn't there, or an index past its end, shows nothing.
         Dim WilFile As String = GetDataString(NumericUpDown1.Value, 0)
-        Dim WixFile As String = WixFileOf(NumericUpDown1.Value)
+        Dim WixFile As String = WixFileOf(WilFile)
         MainTile = Nothing
         If IO.File.Exists(WixFile) Then
             LoadWixViewer(WixFile, NumericUpDown1.Value)
@@ -47,10 +47,9 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' The .wix index beside the library's .wil: the last three characters are swapped.
+    ''' The .wix index beside a library's .wil: the last three characters are swapped.
     ''' </summary>
-    Private Function WixFileOf(ByVal FileID As Integer) As String
-        Dim WilFile As String = GetDataString(FileID, 0)
+    Private Function WixFileOf(ByVal WilFile As String) As String
         Return Mid$(WilFile, 1, Len(WilFile) - 3) & "wix"
     End Function
 
