@@ -54,7 +54,7 @@ Module ImageEncryption
         Dim i As Integer = 0
         Dim Z As Integer = 0
         Dim Z2 As Integer = 0
-        Dim NewBytes As Byte() = New Byte(ToCrypt.Length) {}
+        Dim NewBytes As Byte() = New Byte(ToCrypt.Length - 1) {}
         Dim Encoding As ASCIIEncoding = New ASCIIEncoding
         Dim EncryptMap As Byte() = Encoding.GetBytes(CryptString)
         Dim CrossMixByte As Byte() = Encoding.GetBytes(CrossMixStr)

@@ -11,6 +11,8 @@ Module Mod_Math
         ' For example, LoByte &H34 and HiByte &H12 give &H1234, which is 4660.
         X = (HiByte * 256)
         X = X + LoByte
+        ' A HiByte of 128 or more gives a negative word, so &HFF and &HFF give -1.
+        If X >= 32768 Then X = X - 65536
         Answer = X
         Return Answer
     End Function
@@ -29,8 +31,8 @@ Module Mod_Math
             MakeInt32 = 0
             Exit Function
         End If
-        ' HiWord 1 and LoWord 2 give 65538.
-        MakeInt32 = CInt(HiWord * &H10000 Or (LoWord And &HFFFFL))
+        ' HiWord 1 and LoWord 2 give 65538. A HiWord of 32768 or more gives a negative number.
+        MakeInt32 = (HiWord << 16) Or (LoWord And &HFFFF)
     End Function
 
     ''' <summary>

@@ -149,7 +149,7 @@ Module WilLoader
             Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
             ' Header layout: width 0-1, height 2-3, X offset 4-5, Y offset 6-7, shadow type 8,
             ' shadow X 9-10, shadow Y 11-12, size 13-16, libCheck 17-20.
-            Stream.Read(pBuff, 0, 20) 'Read Imageinfo
+            Stream.Read(pBuff, 0, 21) 'Read Imageinfo
 
             WilH(LibNum).Lib_Info(ImageNumber).Width = MakeUInt16(pBuff(0), pBuff(1))
             WilH(LibNum).Lib_Info(ImageNumber).Height = MakeUInt16(pBuff(2), pBuff(3))
@@ -158,7 +158,7 @@ Module WilLoader
             Dim TextureHeight As UInt16 = WilH(LibNum).Lib_Info(ImageNumber).Height
             ' Only both sides zero leaves early, with MainTile unchanged. One zero side ends in
             ' the Catch, since Bitmap rejects a zero dimension.
-            If TextureWidth = 0 AndAlso TextureHeight = 0 Then Exit Sub
+            If TextureWidth = 0 AndAlso TextureHeight = 0 Then Stream.Close() : Exit Sub
             ' New sizing stuff end
             Dim TempUINT16 As UInt16
             TempUINT16 = MakeUInt16(pBuff(4), pBuff(5))
@@ -240,6 +240,8 @@ Module WilLoader
             ibit = 0
             For y = 0 To CY
                 DrawCount = 0
+                ' Each row starts at its own place, however many pixels the row before drew.
+                ibit = CInt(y) * TextureWidth * 3
                 OffSet = 0
                 LineOffset = OffSet + RowOffset
                 Dim PixelCount As UInt16 = MakeUInt16(pBuff(LineOffset), pBuff(LineOffset + 1))
@@ -334,14 +336,14 @@ Module WilLoader
 
             flen = WilH(LibNum).Lib_Info(ImageNumber).FileSize 'Wix Filelength
             Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
-            Stream.Read(pBuff, 0, 20) 'Read Imageinfo
+            Stream.Read(pBuff, 0, 21) 'Read Imageinfo
 
             WilH(LibNum).Lib_Info(ImageNumber).Width = MakeUInt16(pBuff(0), pBuff(1))
             WilH(LibNum).Lib_Info(ImageNumber).Height = MakeUInt16(pBuff(2), pBuff(3))
             ' New Sizing stuff
             Dim TextureWidth As UInt16 = WilH(LibNum).Lib_Info(ImageNumber).Width
             Dim TextureHeight As UInt16 = WilH(LibNum).Lib_Info(ImageNumber).Height
-            If TextureWidth = 0 AndAlso TextureHeight = 0 Then Return Nothing
+            If TextureWidth = 0 AndAlso TextureHeight = 0 Then Stream.Close() : Return Nothing
             ' New sizing stuff end
             Dim TempUINT16 As UInt16
             TempUINT16 = MakeUInt16(pBuff(4), pBuff(5))
@@ -417,6 +419,8 @@ Module WilLoader
             Dim ybit As Integer = 0
             For y = 0 To CY
                 DrawCount = 0
+                ' Each row starts at its own place, however many pixels the row before drew.
+                ibit = CInt(y) * TextureWidth * 3
                 OffSet = 0
                 LineOffset = OffSet + RowOffset
                 Dim PixelCount As UInt16 = MakeUInt16(pBuff(LineOffset), pBuff(LineOffset + 1))
@@ -517,7 +521,7 @@ Module WilLoader
 
             flen = WilHeader(LibNum).Lib_Info(ImageNumber).FileSize 'Wix Filelength
             Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
-            Stream.Read(pBuff, 0, 20) 'Read Imageinfo
+            Stream.Read(pBuff, 0, 21) 'Read Imageinfo
             ' The lock guards the writes to the shared WilHeader entry and the reads of
             ' TextureWidth, TextureHeight, Size and key taken from it. Returning inside it still
             ' releases the lock.
@@ -527,7 +531,7 @@ Module WilLoader
                 ' New Sizing stuff
                 TextureWidth = WilHeader(LibNum).Lib_Info(ImageNumber).Width
                 TextureHeight = WilHeader(LibNum).Lib_Info(ImageNumber).Height
-                If TextureWidth = 0 AndAlso TextureHeight = 0 Then Return Nothing
+                If TextureWidth = 0 AndAlso TextureHeight = 0 Then Stream.Close() : Return Nothing
                 ' New sizing stuff end
                 Dim TempUINT16 As UInt16
                 TempUINT16 = MakeUInt16(pBuff(4), pBuff(5))
@@ -601,6 +605,8 @@ Module WilLoader
             Dim ibit As Integer = 0
             For y = 0 To CY
                 DrawCount = 0
+                ' Each row starts at its own place, however many pixels the row before drew.
+                ibit = CInt(y) * TextureWidth * 3
                 OffSet = 0
                 LineOffset = OffSet + RowOffset
                 Dim PixelCount As UInt16 = MakeUInt16(pBuff(LineOffset), pBuff(LineOffset + 1))

@@ -71,13 +71,15 @@ Public Class MapReaderTests
             New Integer() {193, 2, &HF800, &H1F, 192, 3},
             New Integer() {192, 1, 193, 4, &H7E0, &HFFFF, &HF800, &H1F}})
         Dim Type1 As Byte() = WilImage(2, 1, {New Integer() {193, 2, &H1F, &HF800}}, LibCheckZero:=False)
-        WriteLibrary(WilFile, TwoRows, Nothing, Type1)
+        ' Its first row draws one pixel of three; the second row still starts at the left edge.
+        Dim ShortRow As Byte() = WilImage(3, 2, {New Integer() {193, 1, &HF800}, New Integer() {193, 3, &H1F, &H1F, &H1F}})
+        WriteLibrary(WilFile, TwoRows, Nothing, Type1, ShortRow)
         ReDim WilHeader(73)
 
         LoadWixType2(Path.ChangeExtension(WilFile, "wix"), 0)
         Dim Img As Bitmap = LoadWilImage(WilFile, 0, 0)
 
-        Assert.Equal(3, WilHeader(0).Lib_Info.Length)
+        Assert.Equal(4, WilHeader(0).Lib_Info.Length)
         Assert.Equal(New Size(5, 2), Img.Size)
         Dim Red As Color = Color.FromArgb(248, 0, 0), Blue As Color = Color.FromArgb(0, 3, 248), Black As Color = Color.FromArgb(0, 0, 0)
         Assert.Equal({Red, Blue, Black, Black, Black}, Enumerable.Range(0, 5).Select(Function(x) Img.GetPixel(x, 0)))
@@ -89,6 +91,9 @@ Public Class MapReaderTests
         Dim Img1 As Bitmap = LoadWilImage(WilFile, 0, 2)
         Assert.Equal(1, WilHeader(0).Lib_Info(2).LibType)
         Assert.Equal({Blue, Red}, {Img1.GetPixel(0, 0), Img1.GetPixel(1, 0)})
+
+        Dim Img3 As Bitmap = LoadWilImage(WilFile, 0, 3)
+        Assert.Equal({Red, Black, Black, Blue, Blue, Blue}, {Img3.GetPixel(0, 0), Img3.GetPixel(1, 0), Img3.GetPixel(2, 0), Img3.GetPixel(0, 1), Img3.GetPixel(1, 1), Img3.GetPixel(2, 1)})
         Directory.Delete(Path.GetDirectoryName(WilFile), True)
     End Sub
 
@@ -107,9 +112,18 @@ Public Class MapReaderTests
     End Sub
 
     <Fact>
+    Sub WordsWithTheTopBitSetMakeNegativeNumbersAndCryptGilUndoesItself()
+        Assert.Equal(-1S, MakeInt16(&HFF, &HFF))
+        Assert.Equal({65538, Integer.MinValue + 2}, {MakeInt32(2, 1), MakeInt32(2, &H8000)})
+        Dim Plain As Byte() = {1, 2, 3}
+        Assert.Equal(Plain, CryptGil(CryptGil(Plain)))
+    End Sub
+
+    <Fact>
     Sub ChoosingALibraryAndIndexShowsThatImage()
+        ' The first row draws two pixels of three.
         WriteLibrary(Path.Combine(DataFolder(), "object1c.wil"), WilImage(1, 1, {New Integer() {193, 1, 0}}), WilImage(3, 2, {
-            New Integer() {193, 3, &HF800, &H7E0, &H1F},
+            New Integer() {193, 2, &HF800, &H7E0},
             New Integer() {192, 2, 193, 1, &HFFFF}}))
         Dim Shown As Form1 = ShowForm1()
 
@@ -119,8 +133,10 @@ Public Class MapReaderTests
         Dim Img As Bitmap = Shown.MainTile
         Assert.Same(Img, Shown.PictureBox1.Image)
         Assert.Equal(New Size(3, 2), Img.Size)
-        Assert.Equal({Color.FromArgb(248, 0, 0), Color.FromArgb(7, 252, 0), Color.FromArgb(0, 3, 248), Color.FromArgb(0, 0, 0), Color.FromArgb(0, 0, 0), Color.FromArgb(255, 255, 248)},
-                     {Img.GetPixel(0, 0), Img.GetPixel(1, 0), Img.GetPixel(2, 0), Img.GetPixel(0, 1), Img.GetPixel(1, 1), Img.GetPixel(2, 1)})
+        Dim Pixels = Function(Decoded As Bitmap) {Decoded.GetPixel(0, 0), Decoded.GetPixel(1, 0), Decoded.GetPixel(2, 0), Decoded.GetPixel(0, 1), Decoded.GetPixel(1, 1), Decoded.GetPixel(2, 1)}
+        Assert.Equal({Color.FromArgb(248, 0, 0), Color.FromArgb(7, 252, 0), Color.FromArgb(0, 0, 0), Color.FromArgb(0, 0, 0), Color.FromArgb(0, 0, 0), Color.FromArgb(255, 255, 248)}, Pixels(Img))
+        ' LoadWil decodes from the same index as LoadWilType2.
+        Assert.Equal(Pixels(Img), Pixels(LoadWil(GetDataString(12, 0), 12, 1)))
 
         Shown.NumericUpDown2.Value = 2
         Assert.Null(Shown.MainTile)
