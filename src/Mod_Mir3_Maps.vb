@@ -161,7 +161,7 @@ Sub LoadMir3Map(ByVal MapFile As String)
     fStream.Read(MAPFILEHEADER.szDesc, 0, 19)
     ' Reading resumes at file offset 19 into the same index, so from 19 onward ByteArray(i) is the
     ' byte at file offset i. Every offset used below is a file offset. Indices 0 to 18 stay zero.
-    fStream.Read(ByteArray, 19, CInt(fStream.Length - 20))
+    fStream.Read(ByteArray, 19, CInt(fStream.Length - 19))
     fStream.Close()
     ' Header fields sit at fixed offsets 20 to 27, and byte 19 is not read into any field. Tile
     ' records start at 28.
@@ -644,13 +644,14 @@ End Sub
             Return WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image
         ElseIf WilLoader.WilHeader(FileID).Lib_Info(ImageID).HaveImage And WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image Is Nothing Then
             If File.Exists(FileFullPath) Then
-                WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image = WilLoader.LoadWilImage(FileFullPath, FileID, ImageID)
+                Dim NewImage As Bitmap = WilLoader.LoadWilImage(FileFullPath, FileID, ImageID)
                 ' Trans counts only on this first load; later calls return the cached image as it
-                ' was made here.
-                If Trans And Not WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image Is Nothing Then
-                    WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
+                ' was made here. It is stored only once made, as another thread may draw it then.
+                If Trans And Not NewImage Is Nothing Then
+                    NewImage.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
                 End If
-                Return WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image
+                WilLoader.WilHeader(FileID).Lib_Info(ImageID).Image = NewImage
+                Return NewImage
             Else
                 Return Nothing
             End If

@@ -99,7 +99,7 @@ Public Class Viewer
         If IsMouseDown = True Then
             ' The regions are laid out for the 792x593 client area and checked in order, so the
             ' first match wins. The numbers go clockwise from 0 (up) to 7 (up-left). If no region
-            ' matches, the function returns Integer's default of 0, which MouseEv treats as up.
+            ' matches, the function returns -1, and MouseEv scrolls nowhere.
             If (CursorY < 260) AndAlso (CursorX > 365) AndAlso (CursorX < 425) Then Return 0
             If (CursorY > 0 AndAlso CursorY < 170 AndAlso CursorX > 425 AndAlso CursorX < 800) Then Return 1
             If (CursorY < 350 AndAlso CursorY > 170 AndAlso CursorX > 395) Then Return 2
@@ -109,6 +109,7 @@ Public Class Viewer
             If (CursorY < 350 AndAlso CursorY > 170 AndAlso CursorX < 395) Then Return 6
             If (CursorY > 0 AndAlso CursorY < 170 AndAlso CursorX > 0 AndAlso CursorX < 355) Then Return 7
         End If
+        Return -1
     End Function
 
     '---------------- Drawing Image
@@ -136,6 +137,7 @@ Public Class Viewer
         CurrentFPS = CurrentFPS + 1
         Dim font As New Font("Tahoma", 8)
         gr.DrawString("FPS: " & CStr(FPSShow), font, Brushes.White, CInt(Me.Width / 2) - 25, 0)
+        font.Dispose()
 
     End Sub
 
@@ -240,6 +242,7 @@ Public Class Viewer
         End If
         'Draw Cell Info
         gr.DrawString("Tile[ X: " & CellOffsetX & "/ Y: " & CellOffsetY & " ]", Font, Brushes.White, 5, 0)
+        Font.Dispose()
 
     End Sub
 
@@ -351,8 +354,8 @@ Public Class Viewer
                             Dim Frame As Integer = CELLINFO(tx, ty).bAniLastFrame
                             Dim StartImage As Integer = CELLINFO(tx, ty).wAniCurrTick
                             ' The frame moves forward at most once per timer period, however many
-                            ' frames are drawn. ThreadLoader2 also advances this same bAniFrame
-                            ' with its own limits and periods, and wraps it to 1 instead of 0.
+                            ' frames are drawn. ThreadLoader2 advances this same bAniFrame by the
+                            ' same table.
                             If CELLINFO(tx, ty).TickCount < GetTickMS() Then
                                 CELLINFO(tx, ty).bAniFrame += 1
                                 Dim Max As Integer = 5
@@ -439,6 +442,7 @@ Public Class Viewer
 
                 Next ty
             Next tx
+            Font.Dispose()
         End If
     End Sub
 
@@ -588,12 +592,13 @@ Public Class Viewer
                                     Else
                                         Picture = Nothing
                                     End If
-                                    If Picture Is Nothing Then
-                                        WilHeader(Library).Lib_Info(Image).Image = WilLoader.LoadWilImage(GetDataString(Library, Image, False), Library, Image)
-                                        If WilHeader(Library).Lib_Info(Image).Image IsNot Nothing Then
-                                            WilHeader(Library).Lib_Info(Image).Image.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
+                                    If Picture Is Nothing AndAlso Image < WilHeader(Library).Lib_Info.Length Then
+                                        Dim NewImage As Bitmap = WilLoader.LoadWilImage(GetDataString(Library, Image, False), Library, Image)
+                                        If NewImage IsNot Nothing Then
+                                            NewImage.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
                                             WilHeader(Library).Lib_Info(Image).Loaded = True
                                         End If
+                                        WilHeader(Library).Lib_Info(Image).Image = NewImage
 
                                     End If
                                 ElseIf CELLINFO(tx, ty).BotImage AndAlso CELLINFO(tx, ty).bAnimation < &HFF AndAlso CELLINFO(tx, ty).bAnimation > 0 Then
@@ -608,11 +613,11 @@ Public Class Viewer
                                         Dim Max As Integer = 5
                                         Select Case CELLINFO(tx, ty).bAnimation
                                             Case 5
-                                                Max = 4
-                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 90
+                                                Max = 3
+                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 120
                                             Case 6
-                                                Max = 7
-                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 90
+                                                Max = 4
+                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 110
                                             Case 23
                                                 Max = 6
                                                 CELLINFO(tx, ty).TickCount = GetTickMS() + 75
@@ -620,13 +625,13 @@ Public Class Viewer
                                                 Max = 6
                                                 CELLINFO(tx, ty).TickCount = GetTickMS() + 90
                                             Case Else
-                                                Max = 5
-                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 90
+                                                Max = 2
+                                                CELLINFO(tx, ty).TickCount = GetTickMS() + 150
                                         End Select
-                                        ' Here the frame wraps to 1 rather than 0, and the limits
-                                        ' and periods differ from DrawMapCell's table for the same
-                                        ' bAnimation values.
-                                        If CELLINFO(tx, ty).bAniFrame > Max Then CELLINFO(tx, ty).bAniFrame = 1
+                                        ' The same limits, periods and wrap to 0 as DrawMapCell's
+                                        ' table, so whichever thread moves the frame on, it stays in
+                                        ' the range that DrawMapCell shows.
+                                        If CELLINFO(tx, ty).bAniFrame > Max Then CELLINFO(tx, ty).bAniFrame = 0
                                     End If
                                     Image = CELLINFO(tx, ty).wBotImg + CELLINFO(tx, ty).bAniFrame
                                     If Image < WilHeader(Library).Lib_Info.Length Then
@@ -637,7 +642,7 @@ Public Class Viewer
                                         Picture = Nothing
                                     End If
 
-                                    If Picture Is Nothing Then
+                                    If Picture Is Nothing AndAlso Image < WilHeader(Library).Lib_Info.Length Then
                                         Dim File As String = GetDataString(Library, Image, False)
                                         ' Loading is raised while the file is read, so other code
                                         ' checking that flag can tell the entry is in progress.
@@ -652,9 +657,9 @@ Public Class Viewer
                                 End If
 
                                 'LOAD TOP LAYER
-                                If CELLINFO(tx, ty).TopImage And WilHeader(Library).Lib_Info(Image).Loading = False And WilHeader(Library).Lib_Info(Image).Loaded = False Then
-                                    TopLibrary = CELLINFO(tx, ty).bTopFile
-                                    TopImg = CELLINFO(tx, ty).wTopImg
+                                TopLibrary = CELLINFO(tx, ty).bTopFile
+                                TopImg = CELLINFO(tx, ty).wTopImg
+                                If CELLINFO(tx, ty).TopImage AndAlso TopImg < WilHeader(TopLibrary).Lib_Info.Length AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loading = False AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loaded = False Then
                                     If TopImg < WilHeader(TopLibrary).Lib_Info.Length Then
                                         Picture = Nothing
                                         Picture = CType(GetDataForWil(TopLibrary, TopImg, True), Bitmap)
@@ -664,12 +669,13 @@ Public Class Viewer
 
                                     If Picture Is Nothing Then
                                         WilHeader(TopLibrary).Lib_Info(TopImg).Loading = True
-                                        WilHeader(TopLibrary).Lib_Info(TopImg).Image = WilLoader.LoadWilImage(GetDataString(TopLibrary, TopImg, False), TopLibrary, TopImg)
-                                        If WilHeader(TopLibrary).Lib_Info(TopImg).Image IsNot Nothing Then
-                                            WilHeader(TopLibrary).Lib_Info(TopImg).Image.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
+                                        Dim NewImage As Bitmap = WilLoader.LoadWilImage(GetDataString(TopLibrary, TopImg, False), TopLibrary, TopImg)
+                                        If NewImage IsNot Nothing Then
+                                            NewImage.MakeTransparent(Color.FromArgb(0, 0, 0, 0))
                                             WilHeader(TopLibrary).Lib_Info(TopImg).Loading = False
                                             WilHeader(TopLibrary).Lib_Info(TopImg).Loaded = True
                                         End If
+                                        WilHeader(TopLibrary).Lib_Info(TopImg).Image = NewImage
 
                                     End If
 

@@ -26,9 +26,10 @@ Public Class ViewerTests
     ''' <summary>
     ''' A W x 18 map, large enough for the full view, whose only ground tile is (TileX, 0) from file
     ''' 0 and whose cell (CellX, 3) holds file 12; both libraries are under Data\. The map uses
-    ''' image 1 of each, which Form1's start does not load.
+    ''' image 1 of each, which Form1's start does not load. Edit may change the map before it is
+    ''' read.
     ''' </summary>
-    Private Sub OpenMadeMap(ByVal W As Integer, ByVal TileX As Integer, ByVal CellX As Integer)
+    Private Sub OpenMadeMap(ByVal W As Integer, ByVal TileX As Integer, ByVal CellX As Integer, Optional ByVal Edit As Action(Of Byte()) = Nothing)
         Dim Ground As Byte() = WilImage(96, 64, Enumerable.Repeat(New Integer() {193, 96}.Concat(Enumerable.Repeat(&H7E0, 96)).ToArray(), 64).ToArray())
         Dim Thing As Byte() = WilImage(2, 1, {New Integer() {193, 2, &HF800, &HF800}})
         WriteLibrary(Path.Combine(DataFolder(), "tilesc.wil"), Ground, Ground)
@@ -37,6 +38,7 @@ Public Class ViewerTests
         Dim Map As Byte() = NewMap(W, 18)
         SetTile(Map, 18, TileX, 0, 0, 1)
         SetCell(Map, W, 18, CellX, 3, 0, 12, 1, 255, 65535)
+        If Edit IsNot Nothing Then Edit(Map)
         File.WriteAllBytes(MapFile, Map)
         LoadMir3Map(MapFile)
         Assert.True(MAPFILEHEADER.MapLoaded)
@@ -80,7 +82,12 @@ Public Class ViewerTests
 
     <Fact>
     Sub LoaderThreadsFillTheImagesInViewUntilStopped()
-        OpenMadeMap(80, 30, 60)
+        ' Passed before cell (60, 3): a bottom image past the end of file 12, and an animated one
+        ' (bAnimation 5, frames 0 to 3) whose frames are all past it.
+        OpenMadeMap(80, 30, 60, Sub(Map)
+                                    SetCell(Map, 80, 18, 50, 1, 0, 12, 5, 255, 65535)
+                                    SetCell(Map, 80, 18, 51, 1, 5, 12, 2, 255, 65535)
+                                End Sub)
         Dim View As Viewer = Mir3_Map_Reader.My.MyProject.Forms.Viewer
 
         View.Show()
@@ -90,12 +97,20 @@ Public Class ViewerTests
         Do Until WilHeader(0).Lib_Info(1).Image IsNot Nothing AndAlso WilHeader(12).Lib_Info(1).Image IsNot Nothing OrElse Waited.ElapsedMilliseconds > 5000
             Threading.Thread.Sleep(20)
         Loop
+        ' With no frame drawn, only the loader moves the animated cell on, by DrawMapCell's table.
+        Dim Frames As New SortedSet(Of Integer)
+        Waited.Restart()
+        Do While Waited.ElapsedMilliseconds < 1000
+            Frames.Add(CELLINFO(51, 1).bAniFrame)
+            Threading.Thread.Sleep(10)
+        Loop
         StopThread = True
         Dim Ended As Boolean = View.MapWilLoader.Join(5000) And View.MapWilLoader2.Join(5000)
         StopThread = False
 
         Assert.Equal(New Size(96, 64), WilHeader(0).Lib_Info(1).Image.Size)
         Assert.Equal(New Size(2, 1), WilHeader(12).Lib_Info(1).Image.Size)
+        Assert.Equal({0, 1, 2, 3}, Frames)
         Assert.True(Ended)
     End Sub
 
