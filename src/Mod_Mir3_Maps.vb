@@ -175,12 +175,12 @@ Sub LoadMir3Map(ByVal MapFile As String)
     Form1.ListBox1.Items.Add("Height:" & CStr(MAPFILEHEADER.shHeight))
     Form1.ListBox1.Items.Add("EventFileId:" & MAPFILEHEADER.cEventFileIdx)
     Form1.ListBox1.Items.Add("FogColor:" & MAPFILEHEADER.cFogColor)
-    Dim CheckString As String = ""
+    Dim Description As String = ""
     ' Converts every element of szDesc, including the two unfilled ones, one byte per character.
-    For Puckcn = 0 To MAPFILEHEADER.szDesc.Length - 1
-        CheckString = CheckString & Chr(MAPFILEHEADER.szDesc(Puckcn))
+    For CharIndex = 0 To MAPFILEHEADER.szDesc.Length - 1
+        Description = Description & Chr(MAPFILEHEADER.szDesc(CharIndex))
     Next
-    Form1.ListBox1.Items.Add("Map Descr:" & CheckString)
+    Form1.ListBox1.Items.Add("Map Descr:" & Description)
     TilePos = 28
     'Load File to ByteArray
     tCell = 0
