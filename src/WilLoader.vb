@@ -6,7 +6,7 @@ Module WilLoader
         Dim Total_Index As Integer
     End Structure
     ''' <summary>
-    ''' Per-image entry. FileSize comes from the index; the sizes, offsets and libCheck come from
+    ''' Per-image entry. FileOffset comes from the index; the sizes, offsets and libCheck come from
     ''' the image header on each decode.
     ''' </summary>
     Structure TWil_Img_Header
@@ -20,7 +20,7 @@ Module WilLoader
         Dim Image As Bitmap
         Dim Loading As Boolean
         Dim Loaded As Boolean
-        Dim FileSize As String
+        Dim FileOffset As String
         Dim HaveImage As Boolean
         Dim WilSize As Long
         Dim libCheck As Integer
@@ -84,9 +84,9 @@ Module WilLoader
         ReDim Preserve WilHeader(LibNum).Lib_Info(WilHeader(LibNum).Total_Index - 1)
 
         For i = 1 To WilHeader(LibNum).Total_Index
-            WilHeader(LibNum).Lib_Info(i - 1).FileSize = MakeInt32(MakeUInt16(pBuff(4 + (i * 4)), pBuff(5 + (i * 4))), MakeUInt16(pBuff(6 + (i * 4)), pBuff(7 + (i * 4))))
+            WilHeader(LibNum).Lib_Info(i - 1).FileOffset = MakeInt32(MakeUInt16(pBuff(4 + (i * 4)), pBuff(5 + (i * 4))), MakeUInt16(pBuff(6 + (i * 4)), pBuff(7 + (i * 4))))
             ' A zero offset marks an empty slot.
-            If CLng(WilHeader(LibNum).Lib_Info(i - 1).FileSize) > 0 Then
+            If CLng(WilHeader(LibNum).Lib_Info(i - 1).FileOffset) > 0 Then
                 WilHeader(LibNum).Lib_Info(i - 1).HaveImage = True
             End If
         Next i
@@ -114,8 +114,8 @@ Module WilLoader
         ReDim WilH(LibNum).Lib_Info(WilH(LibNum).Total_Index - 1)
 
         For i = 1 To WilH(LibNum).Total_Index
-            WilH(LibNum).Lib_Info(i - 1).FileSize = MakeInt32(MakeUInt16(pBuff(4 + (i * 4)), pBuff(5 + (i * 4))), MakeUInt16(pBuff(6 + (i * 4)), pBuff(7 + (i * 4))))
-            If CLng(WilH(LibNum).Lib_Info(i - 1).FileSize) > 0 Then
+            WilH(LibNum).Lib_Info(i - 1).FileOffset = MakeInt32(MakeUInt16(pBuff(4 + (i * 4)), pBuff(5 + (i * 4))), MakeUInt16(pBuff(6 + (i * 4)), pBuff(7 + (i * 4))))
+            If CLng(WilH(LibNum).Lib_Info(i - 1).FileOffset) > 0 Then
                 WilH(LibNum).Lib_Info(i - 1).HaveImage = True
             End If
         Next i
@@ -141,12 +141,12 @@ Module WilLoader
             End Try
             Dim FourFirst As Boolean = False
             Dim pBuff As Byte() = New Byte(20) {}
-            Dim flen As Long
-            Dim key As Long
+            Dim ImageOffset As Long
+            Dim PixelOffset As Long
 
-            ' FileSize holds the image's byte offset in this file, as text.
-            flen = WilH(LibNum).Lib_Info(ImageNumber).FileSize 'Wix Filelength
-            Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
+            ' The index holds FileOffset as text.
+            ImageOffset = WilH(LibNum).Lib_Info(ImageNumber).FileOffset 'Wix offset
+            Stream.Seek(ImageOffset, SeekOrigin.Begin) 'Set offset Wix
             ' Header layout: width 0-1, height 2-3, X offset 4-5, Y offset 6-7, shadow type 8,
             ' shadow X 9-10, shadow Y 11-12, size 13-16, libCheck 17-20.
             Stream.Read(pBuff, 0, 21) 'Read Imageinfo
@@ -208,22 +208,22 @@ Module WilLoader
                 ' or 1017.
                 If WilH(LibNum).Lib_Info(ImageNumber).libCheck = 0 Then
                     WilH(LibNum).Lib_Info(ImageNumber).LibType = 2
-                    key = flen + 21
+                    PixelOffset = ImageOffset + 21
                 Else
-                    key = flen + 17
+                    PixelOffset = ImageOffset + 17
                 End If
             End If
             If WilH(LibNum).Lib_Info(ImageNumber).LibType = 2 Then
                 If (WilH(LibNum).Lib_Info(ImageNumber).libCheck = 0) Then
-                    key = flen + 21
+                    PixelOffset = ImageOffset + 21
                 Else
                     WilH(LibNum).Lib_Info(ImageNumber).LibType = 1
-                    key = flen + 17
+                    PixelOffset = ImageOffset + 17
                 End If
             End If
 
             ReDim pBuff(CType(Size, Int32))
-            Stream.Seek(key, SeekOrigin.Begin) 'Set Offset
+            Stream.Seek(PixelOffset, SeekOrigin.Begin) 'Set Offset
             Stream.Read(pBuff, 0, CType(WilH(LibNum).Lib_Info(ImageNumber).WilSize, Int32))
             Stream.Close()
             Stream.Dispose()
@@ -331,11 +331,11 @@ Module WilLoader
             End Try
             Dim FourFirst As Boolean = False
             Dim pBuff As Byte() = New Byte(20) {}
-            Dim flen As Long
-            Dim key As Long
+            Dim ImageOffset As Long
+            Dim PixelOffset As Long
 
-            flen = WilH(LibNum).Lib_Info(ImageNumber).FileSize 'Wix Filelength
-            Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
+            ImageOffset = WilH(LibNum).Lib_Info(ImageNumber).FileOffset 'Wix offset
+            Stream.Seek(ImageOffset, SeekOrigin.Begin) 'Set offset Wix
             Stream.Read(pBuff, 0, 21) 'Read Imageinfo
 
             WilH(LibNum).Lib_Info(ImageNumber).Width = MakeUInt16(pBuff(0), pBuff(1))
@@ -388,22 +388,22 @@ Module WilLoader
                 ' LoadWilType2.
                 If WilH(LibNum).Lib_Info(ImageNumber).libCheck = 0 Then
                     WilH(LibNum).Lib_Info(ImageNumber).LibType = 2
-                    key = flen + 21
+                    PixelOffset = ImageOffset + 21
                 Else
-                    key = flen + 17
+                    PixelOffset = ImageOffset + 17
                 End If
             End If
             If WilH(LibNum).Lib_Info(ImageNumber).LibType = 2 Then
                 If (WilH(LibNum).Lib_Info(ImageNumber).libCheck = 0) Then
-                    key = flen + 21
+                    PixelOffset = ImageOffset + 21
                 Else
                     WilH(LibNum).Lib_Info(ImageNumber).LibType = 1
-                    key = flen + 17
+                    PixelOffset = ImageOffset + 17
                 End If
             End If
 
             ReDim pBuff(CType(Size, Int32))
-            Stream.Seek(key, SeekOrigin.Begin) 'Set Offset
+            Stream.Seek(PixelOffset, SeekOrigin.Begin) 'Set Offset
             Stream.Read(pBuff, 0, CType(WilH(LibNum).Lib_Info(ImageNumber).WilSize, Int32))
             Stream.Close()
             Stream.Dispose()
@@ -499,8 +499,8 @@ Module WilLoader
             If WilHeader(LibNum).Lib_Info(ImageNumber).HaveImage AndAlso WilHeader(LibNum).Lib_Info(ImageNumber).Image IsNot Nothing Then
                 Return WilHeader(LibNum).Lib_Info(ImageNumber).Image
             End If
-            ' OrElse keeps CInt away from entries whose FileSize was never set.
-            If WilHeader(LibNum).Lib_Info(ImageNumber).HaveImage = False OrElse CInt(WilHeader(LibNum).Lib_Info(ImageNumber).FileSize) = 0 Then
+            ' OrElse keeps CInt away from entries whose FileOffset was never set.
+            If WilHeader(LibNum).Lib_Info(ImageNumber).HaveImage = False OrElse CInt(WilHeader(LibNum).Lib_Info(ImageNumber).FileOffset) = 0 Then
                 Return Nothing
             End If
             Dim FourFirst As Boolean = False
@@ -512,19 +512,19 @@ Module WilLoader
             End Try
 
             Dim pBuff As Byte() = New Byte(20) {}
-            Dim flen As Long
-            Dim key As Long
+            Dim ImageOffset As Long
+            Dim PixelOffset As Long
             Dim TextureWidth As UInt16
             Dim TextureHeight As UInt16
             Dim Size As Long
 
 
-            flen = WilHeader(LibNum).Lib_Info(ImageNumber).FileSize 'Wix Filelength
-            Stream.Seek(flen, SeekOrigin.Begin) 'Set offset Wix
+            ImageOffset = WilHeader(LibNum).Lib_Info(ImageNumber).FileOffset 'Wix offset
+            Stream.Seek(ImageOffset, SeekOrigin.Begin) 'Set offset Wix
             Stream.Read(pBuff, 0, 21) 'Read Imageinfo
             ' The lock guards the writes to the shared WilHeader entry and the reads of
-            ' TextureWidth, TextureHeight, Size and key taken from it. Returning inside it still
-            ' releases the lock.
+            ' TextureWidth, TextureHeight, Size and PixelOffset taken from it. Returning inside it
+            ' still releases the lock.
             SyncLock GetType(WilLoader)
                 WilHeader(LibNum).Lib_Info(ImageNumber).Width = MakeUInt16(pBuff(0), pBuff(1))
                 WilHeader(LibNum).Lib_Info(ImageNumber).Height = MakeUInt16(pBuff(2), pBuff(3))
@@ -574,22 +574,22 @@ Module WilLoader
                     ' Zero libCheck means data at offset + 21, otherwise at offset + 17.
                     If WilHeader(LibNum).Lib_Info(ImageNumber).libCheck = 0 Then
                         WilHeader(LibNum).Lib_Info(ImageNumber).LibType = 2
-                        key = flen + 21
+                        PixelOffset = ImageOffset + 21
                     Else
-                        key = flen + 17
+                        PixelOffset = ImageOffset + 17
                     End If
                 End If
                 If WilHeader(LibNum).Lib_Info(ImageNumber).LibType = 2 Then
                     If (WilHeader(LibNum).Lib_Info(ImageNumber).libCheck = 0) Then
-                        key = flen + 21
+                        PixelOffset = ImageOffset + 21
                     Else
                         WilHeader(LibNum).Lib_Info(ImageNumber).LibType = 1
-                        key = flen + 17
+                        PixelOffset = ImageOffset + 17
                     End If
                 End If
             End SyncLock
             ReDim pBuff(CType(Size, Int32))
-            Stream.Seek(key, SeekOrigin.Begin) 'Set Offset
+            Stream.Seek(PixelOffset, SeekOrigin.Begin) 'Set Offset
             Stream.Read(pBuff, 0, CType(WilHeader(LibNum).Lib_Info(ImageNumber).WilSize, Int32))
             Stream.Close()
             Stream.Dispose()
