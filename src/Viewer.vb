@@ -404,9 +404,9 @@ Public Class Viewer
                                 DestRect.X = (48 * (tx - CellOffsetX) - 24)
                                 DestRect.Y = (32 * (ty - CellOffsetY) - 16)
                                 gr.DrawRectangle(Pens.Red, DestRect)
-                                Dim KK As String = CStr(CELLINFO(tx, ty).bAniFrame) & vbCrLf & "Frames:" & CStr(CELLINFO(tx, ty).bAnimation)
-                                gr.DrawString("BAnim:" & KK, Font, Brushes.Black, DestRect.X - 1, DestRect.Y - 1)
-                                gr.DrawString("BAnim:" & KK, Font, Brushes.White, DestRect.X, DestRect.Y)
+                                Dim FrameLabel As String = CStr(CELLINFO(tx, ty).bAniFrame) & vbCrLf & "Frames:" & CStr(CELLINFO(tx, ty).bAnimation)
+                                gr.DrawString("BAnim:" & FrameLabel, Font, Brushes.Black, DestRect.X - 1, DestRect.Y - 1)
+                                gr.DrawString("BAnim:" & FrameLabel, Font, Brushes.White, DestRect.X, DestRect.Y)
                             End If
 
 
@@ -496,9 +496,9 @@ Public Class Viewer
                                 DestRect.X = (48 * (tx - CellOffsetX) - 24)
                                 DestRect.Y = (32 * (ty - CellOffsetY) - 16)
                                 gr.DrawRectangle(Pens.Red, DestRect)
-                                Dim KK As String = CStr(CELLINFO(tx, ty).bAniLastFrame) & vbCrLf & "Frames:" & CStr(CELLINFO(tx, ty).bAnimation)
-                                gr.DrawString("BAnim:" & KK, Font, Brushes.Black, DestRect.X - 1, DestRect.Y - 1)
-                                gr.DrawString("BAnim:" & KK, Font, Brushes.White, DestRect.X, DestRect.Y)
+                                Dim FrameLabel As String = CStr(CELLINFO(tx, ty).bAniLastFrame) & vbCrLf & "Frames:" & CStr(CELLINFO(tx, ty).bAnimation)
+                                gr.DrawString("BAnim:" & FrameLabel, Font, Brushes.Black, DestRect.X - 1, DestRect.Y - 1)
+                                gr.DrawString("BAnim:" & FrameLabel, Font, Brushes.White, DestRect.X, DestRect.Y)
                             End If
                         End If
 
@@ -748,17 +748,17 @@ Public Class Viewer
             ' non-numeric text throws before any offset changes. If only the second entry is bad,
             ' the X position is still applied. An empty or negative value leaves that axis
             ' unchanged.
-            Dim IP = InputBox("Input the NewX Position: (MAX: " & MAPFILEHEADER.shWidth & ")", "Input Value", CellOffsetX)
-            Dim IP2 = InputBox("Input the NewY Position: (MAX: " & MAPFILEHEADER.shHeight & ")", "Input Value", CellOffsetY)
-            If IP >= 0 Then
+            Dim NewX = InputBox("Input the NewX Position: (MAX: " & MAPFILEHEADER.shWidth & ")", "Input Value", CellOffsetX)
+            Dim NewY = InputBox("Input the NewY Position: (MAX: " & MAPFILEHEADER.shHeight & ")", "Input Value", CellOffsetY)
+            If NewX >= 0 Then
                 ' A typed value is a cell index, and the ground offset is set to half of it to
                 ' keep both in step.
-                ViewOffsetX = IP / 2
-                CellOffsetX = IP
+                ViewOffsetX = NewX / 2
+                CellOffsetX = NewX
             End If
-            If IP2 >= 0 Then
-                ViewOffsetY = IP2 / 2
-                CellOffsetY = IP2
+            If NewY >= 0 Then
+                ViewOffsetY = NewY / 2
+                CellOffsetY = NewY
             End If
         Catch ex As Exception
 
