@@ -137,7 +137,6 @@ Sub LoadMir3Map(ByVal MapFile As String)
     Dim tempPos As Long
     Dim NumCells As Long
     Dim StartPos As Long
-    Dim FileNumber As Integer = FreeFile()
     Dim fStream As FileStream
     Dim TilePos As Integer
     If Not File.Exists(MapFile) Then

@@ -84,12 +84,10 @@ Public Class Viewer
 
             If CellOffsetX >= 0 Then
                 ViewOffsetX = CellOffsetX / 2
-                CellOffsetX = CellOffsetX
             End If
 
             If CellOffsetY >= 0 Then
                 ViewOffsetY = CellOffsetY / 2
-                CellOffsetY = CellOffsetY
             End If
         End If
 
@@ -297,7 +295,6 @@ Public Class Viewer
         Dim Library As Long
 
         If MAPFILEHEADER.MapLoaded = True Then
-            Dim Gr2 As Bitmap = BackGroundPng
             If MAPFILEHEADER.shWidth >= 15 Then ViewTileX = 22
             If MAPFILEHEADER.shHeight >= 17 Then ViewTileY = 35
             If CellOffsetX > (MAPFILEHEADER.shWidth - 15) Then CellOffsetX = (MAPFILEHEADER.shWidth - 15)
@@ -349,10 +346,6 @@ Public Class Viewer
                         ElseIf CELLINFO(tx, ty).BotImage AndAlso CELLINFO(tx, ty).bAnimation < &HFF AndAlso CELLINFO(tx, ty).bAnimation > 0 Then
                             'FIX AN Bug
                             Library = CELLINFO(tx, ty).bBotFile
-                            Dim Anim As Integer = CELLINFO(tx, ty).bAnimation
-                            Dim Tick As Integer = CELLINFO(tx, ty).bAniTick
-                            Dim Frame As Integer = CELLINFO(tx, ty).bAniLastFrame
-                            Dim StartImage As Integer = CELLINFO(tx, ty).wAniCurrTick
                             ' The frame moves forward at most once per timer period, however many
                             ' frames are drawn. ThreadLoader2 advances this same bAniFrame by the
                             ' same table.
@@ -454,7 +447,6 @@ Public Class Viewer
         Dim Library As Long
 
         If MAPFILEHEADER.MapLoaded = True Then
-            Dim Gr2 As Bitmap = BackGroundPng
             If MAPFILEHEADER.shWidth >= 15 Then ViewTileX = 22
             If MAPFILEHEADER.shHeight >= 17 Then ViewTileY = 35
             If CellOffsetX > (MAPFILEHEADER.shWidth - 15) Then CellOffsetX = (MAPFILEHEADER.shWidth - 15)
@@ -473,7 +465,6 @@ Public Class Viewer
                         'DRAW BOTTOM LAYER
                         If CELLINFO(tx, ty).BotImage AndAlso CELLINFO(tx, ty).bAnimation <> &HFF Then
                             Library = CELLINFO(tx, ty).bBotFile
-                            Dim Anim As Integer = CELLINFO(tx, ty).bAnimation
                             If CELLINFO(tx, ty).TickCount < GetTickMS() Then
                                 CELLINFO(tx, ty).bAniFrame += 1
                                 If CELLINFO(tx, ty).bAniFrame > 5 Then
@@ -532,7 +523,6 @@ Public Class Viewer
                         For ty = (0 + ViewOffsetY) To ViewOffsetY + ViewTileY
                             If tx <= UBound(Tile, 1) AndAlso ty <= UBound(Tile, 2) AndAlso tx >= 0 AndAlso ty >= 0 Then
                                 If Tile(tx, ty).Exists = True Then
-                                    Picture = Nothing
                                     Picture = CType(GetDataForWil(Tile(tx, ty).bFileIdx, Tile(tx, ty).wTileIdx, False), Bitmap)
                                     If Picture Is Nothing Then
                                         Dim NewImage As Bitmap = WilLoader.LoadWilImage(GetDataString(Tile(tx, ty).bFileIdx, Tile(tx, ty).wTileIdx, False), Tile(tx, ty).bFileIdx, Tile(tx, ty).wTileIdx)
@@ -556,7 +546,6 @@ Public Class Viewer
     ''' image has pixels of ARGB 0,0,0,0 made transparent before it is stored.
     ''' </summary>
     Sub ThreadLoader2()
-        Dim Font As New Font("Tahoma", 8)
         Dim Image As Integer
         Dim Library As Long
         Dim TopImg As Integer
@@ -565,7 +554,6 @@ Public Class Viewer
         Do Until StopThread = True
             Try
                 If MAPFILEHEADER.MapLoaded = True Then
-                    Dim Gr2 As Bitmap = BackGroundPng
                     Dim ViewTileX As Integer
                     Dim ViewTileY As Integer
                     If MAPFILEHEADER.shWidth >= 15 Then ViewTileX = 22
@@ -587,7 +575,6 @@ Public Class Viewer
                                     Image = CELLINFO(tx, ty).wBotImg
 
                                     If Image < WilHeader(Library).Lib_Info.Length Then
-                                        Picture = Nothing
                                         Picture = CType(GetDataForWil(Library, Image, True), Bitmap)
                                     Else
                                         Picture = Nothing
@@ -604,10 +591,6 @@ Public Class Viewer
                                 ElseIf CELLINFO(tx, ty).BotImage AndAlso CELLINFO(tx, ty).bAnimation < &HFF AndAlso CELLINFO(tx, ty).bAnimation > 0 Then
                                     'FIX AN Bug
                                     Library = CELLINFO(tx, ty).bBotFile
-                                    Dim Anim As Integer = CELLINFO(tx, ty).bAnimation
-                                    Dim Tick As Integer = CELLINFO(tx, ty).bAniTick
-                                    Dim Frame As Integer = CELLINFO(tx, ty).bAniLastFrame
-                                    Dim StartImage As Integer = CELLINFO(tx, ty).wAniCurrTick
                                     If CELLINFO(tx, ty).TickCount < GetTickMS() Then
                                         CELLINFO(tx, ty).bAniFrame += 1
                                         Dim Max As Integer = 5
@@ -635,7 +618,6 @@ Public Class Viewer
                                     End If
                                     Image = CELLINFO(tx, ty).wBotImg + CELLINFO(tx, ty).bAniFrame
                                     If Image < WilHeader(Library).Lib_Info.Length Then
-                                        Picture = Nothing
                                         Picture = CType(GetDataForWil(Library, Image, True), Bitmap)
 
                                     Else
@@ -661,7 +643,6 @@ Public Class Viewer
                                 TopImg = CELLINFO(tx, ty).wTopImg
                                 If CELLINFO(tx, ty).TopImage AndAlso TopImg < WilHeader(TopLibrary).Lib_Info.Length AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loading = False AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loaded = False Then
                                     If TopImg < WilHeader(TopLibrary).Lib_Info.Length Then
-                                        Picture = Nothing
                                         Picture = CType(GetDataForWil(TopLibrary, TopImg, True), Bitmap)
                                     Else
                                         Picture = Nothing

@@ -68,9 +68,6 @@ Module WilLoader
         'New WilMaker
         Dim i As Integer
         Dim Stream As New System.IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim wixfilebuff As Byte()
-        ReDim wixfilebuff(CType(Stream.Length, Int32))
-        Stream.Read(wixfilebuff, 0, Stream.Length)
         Dim pBuff As Byte() = New Byte(CType(Stream.Length, Int32)) {}
         ' pBuff(0) is file byte 20, where the image count is stored.
         Stream.Seek(20, SeekOrigin.Begin)
@@ -101,9 +98,6 @@ Module WilLoader
         'New WilMaker
         Dim i As Integer
         Dim Stream As New System.IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim wixfilebuff As Byte()
-        ReDim wixfilebuff(CType(Stream.Length, Int32))
-        Stream.Read(wixfilebuff, 0, Stream.Length)
         Dim pBuff As Byte() = New Byte(CType(Stream.Length, Int32)) {}
         Stream.Seek(20, SeekOrigin.Begin)
         Stream.Read(pBuff, 0, Stream.Length)
@@ -139,7 +133,6 @@ Module WilLoader
             Catch ex As Exception
                 Exit Sub
             End Try
-            Dim FourFirst As Boolean = False
             Dim pBuff As Byte() = New Byte(20) {}
             Dim ImageOffset As Long
             Dim PixelOffset As Long
@@ -233,8 +226,7 @@ Module WilLoader
             Dim LineOffset As UInt32 = 0
             Dim CY As UInt16 = TextureHeight - 1
             Dim x, y As UInt16
-            Dim LineStart As Long = GetTickMS()
-            Dim bits As Bitmap = New Bitmap(CType(TextureWidth, Int32), CType(TextureHeight, Int32), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Dim bits As Bitmap = New Bitmap(TextureWidth, TextureHeight, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             Dim ibit As Integer
             LockBitmap(bits) ' Lock bits for fast writing
             ibit = 0
@@ -329,7 +321,6 @@ Module WilLoader
             Catch ex As Exception
                 Return Nothing
             End Try
-            Dim FourFirst As Boolean = False
             Dim pBuff As Byte() = New Byte(20) {}
             Dim ImageOffset As Long
             Dim PixelOffset As Long
@@ -413,10 +404,9 @@ Module WilLoader
             Dim LineOffset As UInt32 = 0
             Dim CY As UInt16 = TextureHeight - 1
             Dim x, y As UInt16
-            Dim bits As Bitmap = New Bitmap(CType(TextureWidth, Int32), CType(TextureHeight, Int32), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Dim bits As Bitmap = New Bitmap(TextureWidth, TextureHeight, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             LockBitmap(bits) ' Lock bits for fast writing
             Dim ibit As Integer = 0
-            Dim ybit As Integer = 0
             For y = 0 To CY
                 DrawCount = 0
                 ' Each row starts at its own place, however many pixels the row before drew.
@@ -427,7 +417,6 @@ Module WilLoader
                 OffSet += 2
 
                 If PixelCount >= 1 Then
-                    ybit = CY Mod 2
                     ' Same row rule: PixelCount counts the row's words including itself.
                     While ((OffSet / 2.0) < PixelCount)
 
@@ -503,7 +492,6 @@ Module WilLoader
             If WilHeader(LibNum).Lib_Info(ImageNumber).HaveImage = False OrElse CInt(WilHeader(LibNum).Lib_Info(ImageNumber).FileOffset) = 0 Then
                 Return Nothing
             End If
-            Dim FourFirst As Boolean = False
             Dim Stream As System.IO.FileStream
             Try
                 Stream = New System.IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -599,8 +587,7 @@ Module WilLoader
             Dim LineOffset As UInt32 = 0
             Dim CY As UInt16 = TextureHeight - 1
             Dim x, y As UInt16
-            Dim LineStart As Long = GetTickMS()
-            Dim bits As Bitmap = New Bitmap(CType(TextureWidth, Int32), CType(TextureHeight, Int32), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Dim bits As Bitmap = New Bitmap(TextureWidth, TextureHeight, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             LockBitmap(bits) ' Lock bits for fast writing
             Dim ibit As Integer = 0
             For y = 0 To CY
