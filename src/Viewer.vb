@@ -642,11 +642,7 @@ Public Class Viewer
                                 TopLibrary = CELLINFO(tx, ty).bTopFile
                                 TopImg = CELLINFO(tx, ty).wTopImg
                                 If CELLINFO(tx, ty).TopImage AndAlso TopImg < WilHeader(TopLibrary).Lib_Info.Length AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loading = False AndAlso WilHeader(TopLibrary).Lib_Info(TopImg).Loaded = False Then
-                                    If TopImg < WilHeader(TopLibrary).Lib_Info.Length Then
-                                        Picture = CType(GetDataForWil(TopLibrary, TopImg, True), Bitmap)
-                                    Else
-                                        Picture = Nothing
-                                    End If
+                                    Picture = CType(GetDataForWil(TopLibrary, TopImg, True), Bitmap)
 
                                     If Picture Is Nothing Then
                                         WilHeader(TopLibrary).Lib_Info(TopImg).Loading = True
